@@ -4,10 +4,6 @@ Option Explicit On
 
 Partial Public Class ClsPlate
 	
-	''' <summary>
-	''' Used only in the qSMax ratio, where it cancels out.
-	''' </summary>
-	Const CPAIR As Integer = 1000 'J/(kg*K)
 	
 	
     ''' <summary>

@@ -1,8 +1,6 @@
 Imports System.Math
 
 Partial Public Class ClsPlate
-    Const eplast As Double = 0.2
-    Const mu As Double = 0.0000168400
 
     Private Function subdeltapr(ByVal IsImperial As Boolean,
                                 ByVal PlateType As Integer,

@@ -7,18 +7,7 @@ Partial Public Class ClsPlate
     ''' These fields keep their values between calls. The method reassigns each one it reads, except
     ''' the inputs listed on IPE5_core_forSAM.
     ''' </summary>
-    Private P, scfms, scfme, rho1, rho3, T2K, T4K, Ps2, Ps4, f2, f4, spacings, spacinge, splitheight, section, ums, ume, Dhs, Dhe, res, ree, x, A, K1lS, K2lS, K3lS, b, kair, vair, n, Tmoy _
-        , modulaire, pivot, P1, P2, P3, P4, C1s, C1e, dps, dpe, dP1, dP2, dP3, dP4, ncht, nhht, extrusion_cote2 _
-        , c_galette, c_entre, extrusion_cote1, couvercle_H, couvercle_nb, h_nette, galette_Hmax, entrecouvercle_e, espaceur_moyen_ht, espaceur_hts _
-        , espaceur_hte, espaceur_nb, c_galetteint, papier_e, flute_etabli_nbx, flute_largeurcentrecentre, flute_entre_nbx, espaceur_e _
-        , flute_largeurint, flute_hauteur_ints, flute_hauteur_inte, flute_longueur, media_A_brute, media_A_entre, dPMoy, dPMax, DebitMoys, DebitMoye, face_brute_A _
-        , face_entre_A, face_etabli_A, flute_entre_nb, flute_etabli_nb, flute_As, flute_Ae, debit_flute_entres, debit_flute_entree, debit_flute_etablis _
-        , debit_flute_etablie, vitesse_face_brutes, vitesse_face_brutee, vitesse_face_etablis, vitesse_face_etablie, vitesse_face_entres, vitesse_face_entree, vitesse_flute_etablis _
-        , vitesse_flute_etablie, vitesse_flute_entres, vitesse_flute_entree, n_h_l_s, n_h_l_e, n_c_l_s, n_c_l_e, n_h_s_s, n_h_s_e, n_c_s_s, n_c_s_e _
-        , ecoulement_ms, ecoulement_me, uerreur, uprec, Asup, Aexh, Psup, Pexh, fsup, fexh, Nuturbs, Nuturbe, L005s, L005e, Nulams, Nulame, hlams, hlame _
-        , hturbs, hturbe, hlaminlets, hlaminlete, hinlets, hinlete, hlam_moys, hlam_moye, hlam_moy2s, hlam_moy2e, hturb_moyens, hturb_moyene _
-        , hfinal_senss, hfinal_sense, hfinal_lats, hfinal_late, Surfacemin, pente, us, ue, pente_us, pente_ue, Surfacefinales, Surfacefinalee, ratios, ratioe _
-        , media_A_echanges, media_A_echangee, htrefdp, P3prem, TFrost20, TFrost30, TFrost40, TFrost, Z, sidesIPE5, P1O, P3O, RHSlopeSummer, RHSlopeWinter As Double
+    Private P As Double
 
 
     ''' <summary>

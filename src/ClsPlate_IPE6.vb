@@ -2,8 +2,6 @@ Option Compare Text
 
 Partial Public Class ClsPlate
 
-    Private Const eplast As Double = 0.2
-
     ''' <summary>
     ''' Sizes the core from sides, spacing and height, converting them to metres in place and back
     ''' to millimetres at the end. The early exit for an unlisted size happens before that
@@ -424,6 +422,7 @@ Partial Public Class ClsPlate
         OACF = (-leak_tot + Qs_tot) / Qs_tot
         Dim NTU_eatr As Double = diff_m * NTU_l / diff_ref
         Dim eff_eatr_s As Double, eff_eatr_e As Double
+        Cr = Qs_tot / Qe_tot
         If Cr <= 1 Then
             eff_eatr_s = NTU(NTU_eatr, Cr)
             eff_eatr_e = eff_eatr_s * Cr
@@ -516,15 +515,15 @@ Partial Public Class ClsPlate
         ' left by core 1.
         Select Case sides
             Case 500
-                Milazo_core_219()
+                Hoval_core_219()
             Case 600, 609.6
-                Milazo_core_224()
+                Hoval_core_224()
             Case 685.8
-                Milazo_core_227()
+                Hoval_core_227()
             Case 850, 863.6
-                Milazo_core_234()
+                Hoval_core_234()
             Case 1000, 1016
-                Milazo_core_240()
+                Hoval_core_240()
         End Select
         If T4C < 3.3 Then
             Flagfrost2 = True
@@ -555,15 +554,15 @@ Partial Public Class ClsPlate
         P3 = P3O
         Select Case sides
             Case 500
-                Milazo_core_219()
+                Hoval_core_219()
             Case 600, 609.6
-                Milazo_core_224()
+                Hoval_core_224()
             Case 685.8
-                Milazo_core_227()
+                Hoval_core_227()
             Case 850, 863.6
-                Milazo_core_234()
+                Hoval_core_234()
             Case 1000, 1016
-                Milazo_core_240()
+                Hoval_core_240()
         End Select
         If T4C < 3.3 Then
             Flagfrost3 = True
@@ -628,13 +627,13 @@ Partial Public Class ClsPlate
         W2 = (W23 + W24) / 2
         T4C = (T42C + T44C) / 2
         W4 = (W42 + W44) / 2
-        ' Each supply path crosses two cores in series (1 then 3, or 2 then 4), and the larger sum
-        ' governs.
+        ' Each supply path crosses two cores in series (1 then 3, or 2 then 4), each exhaust path
+        ' 1 then 2, or 3 then 4, and the larger sum governs.
         APDs = Math.Max(APDs1 + APDs3, APDs2 + APDs4)
         If sides = 500 Then
-            APDe = Math.Max(APDe1 + APDe3, APDe2 + APDe4)
+            APDe = Math.Max(APDe1 + APDe2, APDe3 + APDe4)
         Else
-            APDe = Math.Max(APDe1 + APDe3, APDe2 + APDe4)
+            APDe = Math.Max(APDe1 + APDe2, APDe3 + APDe4)
         End If
         ' The outdoor-air deficits of the two cores in a path add; for example, 0.98 and 0.97 give
         ' 0.95.
@@ -649,5 +648,72 @@ Partial Public Class ClsPlate
         scfme = scfme * 2
         scfms = scfms * 2
     End Sub
+
+    ''' <summary>
+    ''' Cross-section of one channel: the sine wave y = offset + (height - offset)(1 - cos)/2 over
+    ''' one pitch, lying flat on the plate where it would dip below it. Returns the flow area, the
+    ''' wetted perimeter (base of width pitch plus the raised wave) and the hydraulic diameter.
+    ''' Only the sine shape is modelled.
+    ''' </summary>
+    Public Function calculdim_v2(ByVal shape As String, ByVal pitch As Double, ByVal height As Double, ByVal offset As Double) As (Double, Double, Double)
+        Dim area As Double, wave As Double, y As Double, yprev As Double = 0, i As Integer
+        For i = 1 To 400
+            y = Math.Max(0, offset + (height - offset) * (1 - Math.Cos(2 * Math.PI * i / 400)) / 2)
+            area = area + (y + yprev) / 2 * pitch / 400
+            If y > 0 Or yprev > 0 Then wave = wave + Math.Sqrt((pitch / 400) ^ 2 + (y - yprev) ^ 2)
+            yprev = y
+        Next
+        Return (area, pitch + wave, 4 * area / (pitch + wave))
+    End Function
+
+    ''' <summary>
+    ''' Fully developed laminar flow in sine ducts, linear in crest height over pitch (r) through
+    ''' Shah and London's (1978) values at r = 1/2 and 1. Item1: Nu at uniform wall temperature (T),
+    ''' Item2: Nu at uniform heat flux (H1), Item3: Fanning f.Re.
+    ''' </summary>
+    Private Function SineDuct(ByVal r As Double) As (Double, Double, Double)
+        Return (2.12 + 0.654 * (r - 0.5), 2.617 + 0.974 * (r - 0.5), 11.207 + 3.632 * (r - 0.5))
+    End Function
+
+    ''' <summary>
+    ''' Nu and Sh (heat and mass analogy) at uniform wall temperature and the Darcy f.Re of the
+    ''' sine channel, whose crest height over pitch is 1 / aspect; the membrane share ratio_m,
+    ''' under 1 %, is left out so that Nu_Sh_Zhang_chap5 at R = 0 gives the same Nu.
+    ''' </summary>
+    Public Function Nu_Sh_Zhang(ByVal shape As String, ByVal aspect As Double, ByVal ratio_m As Double) As (Double, Double, Double)
+        Dim duct As (Double, Double, Double) = SineDuct(1 / aspect)
+        Return (duct.Item1, duct.Item1, 4 * duct.Item3)
+    End Function
+
+    ''' <summary>
+    ''' Nu or Sh with a resistive membrane wall (Shah and London's T3 condition): the uniform wall
+    ''' temperature value at R = 0, tending to the uniform flux value as R grows. theta, the fold
+    ''' half-angle, follows from aspect and is not needed again.
+    ''' </summary>
+    Public Function Nu_Sh_Zhang_chap5(ByVal shape As String, ByVal aspect As Double, ByVal theta As Double, ByVal R As Double) As Double
+        Dim duct As (Double, Double, Double) = SineDuct(1 / aspect)
+        Return duct.Item1 + (duct.Item2 - duct.Item1) * R / (1 + R)
+    End Function
+
+    ''' <summary>
+    ''' Laminar heat-transfer coefficient of the channel, as the IPE5 routine computes it: developed
+    ''' Nu from the aspect ratio, 1.42 times that over the entry length 0.05 Re Dh, length-weighted.
+    ''' </summary>
+    Public Function calcul_h_parralel_plate_Michel(ByVal Re As Double, ByVal Dh As Double, ByVal aspect As Double, ByVal Tm As Double, ByVal L As Double) As Double
+        Dim kair As Double = (0.0794 * Tm + 24.016) / 1000
+        Dim hlam As Double = (2.9 + 5.34 * (1 - Math.Exp(-aspect / 6.9))) * kair / Dh * 1.02
+        Dim Lentry As Double = Math.Min(0.05 * Re * Dh, L)
+        Return hlam * 1.42 * Lentry / L + hlam * (L - Lentry) / L
+    End Function
+
+    ''' <summary>
+    ''' Balanced-flow effectiveness d * c * (1 - Exp(-b * NTU)) up to the pivot NTU a, as the IPE5
+    ''' fits with K1 = c, K2 = b and K3 = 0; past the pivot the rate b is scaled by e, and the two
+    ''' branches meet at a. d is a factor on the result.
+    ''' </summary>
+    Public Function eff_IKEA(ByVal NTU As Double, ByVal a As Double, ByVal b As Double, ByVal c As Double, ByVal d As Double, ByVal e As Double) As Double
+        Dim rate As Double = b * Math.Min(NTU, a) + e * b * Math.Max(NTU - a, 0)
+        Return d * c * (1 - Math.Exp(-rate))
+    End Function
 
 End Class
