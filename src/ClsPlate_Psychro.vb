@@ -36,11 +36,11 @@ Partial Public Class ClsPlate
     ''' bisection on Ps (the enhancement factor is taken equal on both sides, so f cancels).
     ''' </summary>
     Public Function DewPoint(ByVal TK As Double, ByVal Ps As Double, ByVal RH As Double, ByVal f As Double) As Double
-        Dim lo As Double = 173.15, hi As Double = TK, i As Integer
-        For i = 1 To 60
-            DewPoint = (lo + hi) / 2
-            If Me.Ps(DewPoint) > RH * Ps Then hi = DewPoint Else lo = DewPoint
-        Next
+        Dim lo As Double = 173.15, hi As Double = TK
+        Do While hi - lo > 0.000001
+            If Me.Ps((lo + hi) / 2) > RH * Ps Then hi = (lo + hi) / 2 Else lo = (lo + hi) / 2
+        Loop
+        Return (lo + hi) / 2
     End Function
 
     Public Function Enthalpy(ByVal TC As Double, ByVal W As Double) As Double
