@@ -5,7 +5,8 @@ Module Program
         Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
         Dim plate As New prjClsPlate.ClsPlate
         For Each arg As String In args
-            CallByName(plate, arg.Split("="c)(0), CallType.Let, arg.Split("="c)(1))
+            Dim pair() As String = arg.Split("="c)
+            CallByName(plate, pair(0), CallType.Let, pair(1))
         Next
         plate.Calculs()
         For Each name As String In "T2C T4C RH2 RH4 W1 W2 W3 W4 E1 E2 E3 E4 SEffec LEffec TEffec qS qL qT APDs APDe Cond OACF EATR FlagFrost Weight Model Err ErrMsg DLLVersion".Split(" "c)
