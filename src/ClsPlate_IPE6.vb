@@ -62,6 +62,7 @@ Partial Public Class ClsPlate
         Else
             Err = True
             ErrMsg = "IPE6 called for a spacing not available"
+            Exit Sub
         End If
         spacing = spacing / 1000
         sides = sides / 1000

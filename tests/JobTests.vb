@@ -60,10 +60,11 @@ Public Class JobTests
     <InlineData(-10, 50, 500, 1500, 1000, "be lower than 0.4 m/s")>
     <InlineData(-10, 50, 8000, 1500, 1000, "exceed 3.5 m/s")>
     <InlineData(-10, 50, 1500, 1500, 700, "IPE6 called for a square not available")>
+    <InlineData(-10, 50, 1500, 1500, 1000, "IPE6 called for a spacing not available", 2.8)>
     <InlineData(-10, 50, 4000, 1500, 1000, "Supply Air pressure drop should not")>
     <InlineData(-10, 50, 1500, 3500, 1000, "Exhaust Air pressure drop should not")>
-    Public Sub InputChecksReportTheirError(T1C As Double, RH1 As Double, cfms As Double, cfme As Double, side As Double, message As String)
-        Dim p = Rate(8, side, 1000, cfms, cfme, T1C, RH1, 22, 40)
+    Public Sub InputChecksReportTheirError(T1C As Double, RH1 As Double, cfms As Double, cfme As Double, side As Double, message As String, Optional spacing As Double = 2.54)
+        Dim p = Rate(8, side, 1000, cfms, cfme, T1C, RH1, 22, 40, spacing)
         Assert.True(p.Err)
         Assert.Contains(message, p.ErrMsg)
     End Sub
