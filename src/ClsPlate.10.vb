@@ -540,6 +540,15 @@ Partial Public Class ClsPlate
             End If
 
             n_h_s_s = a_h * (1 - Math.Exp(-(ntu_as + c_h) * b_h))
+            If ntu_ae > pivot Then
+                a_h = 0.742
+                b_h = 0.7
+                c_h = 1
+            Else
+                a_h = 0.718
+                b_h = 1.285
+                c_h = 0
+            End If
             n_h_s_e = a_h * (1 - Math.Exp(-(ntu_ae + c_h) * b_h))
 
 

@@ -574,6 +574,15 @@ Partial Public Class ClsPlate
                 k3sh = 0
             End If
             n_h_s_s = k1sh * (1 - Exp(-(NTUs_sens + k3sh) * k2sh))
+            If NTUe_sens > pivot Then
+                k1sh = 0.742
+                k2sh = 0.7
+                k3sh = 1
+            Else
+                k1sh = 0.718
+                k2sh = 1.285
+                k3sh = 0
+            End If
             n_h_s_e = k1sh * (1 - Exp(-(NTUe_sens + k3sh) * k2sh))
 
             ' Exhaust inlet pressure is derived only when both P1 and P3prem are zero. The four

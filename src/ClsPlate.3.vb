@@ -44,9 +44,9 @@ Partial Public Class ClsPlate
         If RH4 > 1 Then
             RH4 = 1
             W4cond = WfromRH(RH4, f4, Ps4, P)
-            ' When both sides saturate, this replaces the supply-side condensate. When neither
-            ' saturates, Cond keeps whatever value it held before the call.
-            Cond = mf4 * (W4 - W4cond)
+            ' When both sides saturate (RH2 was clipped to 1), this adds to the supply-side
+            ' condensate. When neither saturates, Cond keeps the value it held on entry.
+            Cond = mf4 * (W4 - W4cond) + IIf(RH2 = 1, Cond, 0)
             W4 = W4cond
         End If
 		
@@ -80,11 +80,10 @@ Partial Public Class ClsPlate
         ' the blend below.
         If TEffec > SEffec Or TEffec < LEffec Then
             ' Fraction of the total driving potential that is sensible. m = min(mf1, mf3) and
-            ' CPAIR appear in every term and cancel, leaving |dT| / (1.006*|dT| + 2468*|dW|).
-            ' Example: dT = 20, dW = 0.005 gives 20 / (20.12 + 12.34) = 0.616. With dW = 0 the
-            ' result is 1/1.006 = 0.994. With dT and dW both zero, or a zero mass flow, it is 0/0
-            ' = NaN.
-            qSMax = Math.Abs(IIf(mf1 < mf3, mf1, mf3) * CPAIR * (T3C - T1C)) / (Math.Abs(IIf(mf1 < mf3, mf1, mf3) * CPAIR * (T3C - T1C) * 1.006) + Math.Abs(IIf(mf1 < mf3, mf1, mf3) * CPAIR * 2468 * (W3 - W1)))
+            ' CPAIR appear in every term and cancel, leaving 1.006*|dT| / (1.006*|dT| + 2468*|dW|).
+            ' Example: dT = 20, dW = 0.005 gives 20.12 / (20.12 + 12.34) = 0.620. With dW = 0 the
+            ' result is 1. With dT and dW both zero, or a zero mass flow, it is 0/0 = NaN.
+            qSMax = Math.Abs(IIf(mf1 < mf3, mf1, mf3) * CPAIR * (T3C - T1C) * 1.006) / (Math.Abs(IIf(mf1 < mf3, mf1, mf3) * CPAIR * (T3C - T1C) * 1.006) + Math.Abs(IIf(mf1 < mf3, mf1, mf3) * CPAIR * 2468 * (W3 - W1)))
             ' Example: qSMax = 0.616, SEffec = 75 and LEffec = 60 give 0.616*75 + 0.384*60 = 69.2.
             TEffec = qSMax * SEffec + (1 - qSMax) * LEffec
         End If

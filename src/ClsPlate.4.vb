@@ -12,6 +12,7 @@ Partial Public Class ClsPlate
         Err = False
         '---------------------------FROST IN EXCHANGER CALCULATION
         FlagFrost = False
+        Cond = 0
 
         'First step, design number
         MakeModelNo()
@@ -575,6 +576,9 @@ Partial Public Class ClsPlate
         Next                    'n
 
         'Row average output temperatures and humidity 
+        T2C = 0
+        T4C = 0
+        W4 = 0
         For j = 1 To 30
             T2C = T2C + Ts(j, 31)
             T4C = T4C + Te(31, j)
@@ -623,6 +627,8 @@ Partial Public Class ClsPlate
             Case 5 'PVC
                 IPE5_for_single_modular()
             Case 8, 9, 10 'CORE
+                P1 = SP1
+                P3 = SP3
                 IPE6_core()
             Case 6 'SAM
                 test_SAM()
@@ -726,7 +732,7 @@ Partial Public Class ClsPlate
         Dhs = 4 * ((Slotws * Sloths) / (2 * (Slotws + Sloths))) / 1000 * 1.22
         Dhe = 4 * ((Slotwe * Slothe) / (2 * (Slotwe + Slothe))) / 1000 * 1.22
         fts = 0.3164 / (res ^ 0.25)
-        fte = 0.3164 / (res ^ 0.25)
+        fte = 0.3164 / (ree ^ 0.25)
 
         Select Case PlateType
             Case 0

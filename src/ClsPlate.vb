@@ -449,6 +449,7 @@ Partial Public Class ClsPlate
         If sides >= 1250 Then
             Err = True
             ErrMsg = "No Single core IPE6 that big"
+            If modulaire = 4 Then sides *= 2 : sidee *= 2
             Return
         ElseIf sides >= 1200 Then
             NbrLim = 31.449 'Getting value for number of angle
@@ -480,6 +481,7 @@ Partial Public Class ClsPlate
         Else
             Err = True
             ErrMsg = "No Single core IPE6 that small"
+            If modulaire = 4 Then sides *= 2 : sidee *= 2
             Return
         End If
 
@@ -566,6 +568,7 @@ Partial Public Class ClsPlate
         If sides >= 1250 Then
             Err = True
             ErrMsg = "No Single core IPE6 that big"
+            If modulaire = 4 Then sides *= 2 : sidee *= 2
             Return
         End If
 
@@ -589,6 +592,7 @@ Partial Public Class ClsPlate
         Else
             Err = True
             ErrMsg = "No Single core IPE6 that small"
+            If modulaire = 4 Then sides *= 2 : sidee *= 2
             Return
         End If
 
@@ -634,6 +638,7 @@ Partial Public Class ClsPlate
         If sides >= 1250 Then
             Err = True
             ErrMsg = "No Single core IPE6 that big"
+            If modulaire = 4 Then sides *= 2 : sidee *= 2
             Return
         End If
 
@@ -679,6 +684,7 @@ Partial Public Class ClsPlate
         Else
             Err = True
             ErrMsg = "No Single core IPE6 that small"
+            If modulaire = 4 Then sides *= 2 : sidee *= 2
             Return
         End If
         Dim vbFinalhumpWeight As Double = vbSideHump * (vbheight5 - 1.75) * modulaire

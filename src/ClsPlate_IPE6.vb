@@ -5,7 +5,8 @@ Partial Public Class ClsPlate
     ''' <summary>
     ''' Sizes the core from sides, spacing and height, converting them to metres in place and back
     ''' to millimetres at the end. The early exit for an unlisted size happens before that
-    ''' conversion, so those fields stay in millimetres.
+    ''' conversion, so those fields stay in millimetres. The caller sets the inlet pressures P1
+    ''' and P3.
     ''' </summary>
     Public Sub IPE6_core()
         ' cette fonction ne modifie pas les dimensions de la centrale en entrée de sub
@@ -195,8 +196,6 @@ Partial Public Class ClsPlate
         APDe = 0
         T2C = T1C
         T4C = T3C
-        P1 = SP1
-        P3 = SP3
 
         ' Pressure drops depend on mean stream temperatures and channel narrowing, which depend on
         ' the outlet states, so both are iterated. The loop ends only when APDs and APDe together
@@ -493,7 +492,7 @@ Partial Public Class ClsPlate
             Case "IPE6"
                 IPE6_core()
         End Select
-        If T1C < TFrost Then Flagfrost1 = True
+        If T1C < TFrost Then Flagfrost1 = True Else Flagfrost1 = False
         T21C = T2C
         RH21 = RH2
         W21 = W2
@@ -540,7 +539,7 @@ Partial Public Class ClsPlate
         APDs2 = APDs
         APDe2 = APDe
         P22 = P1 - APDs
-        P42 = P4 - APDs
+        P42 = P3 - APDe
         EATR2 = EATR
         OACF2 = OACF
 
@@ -600,7 +599,7 @@ Partial Public Class ClsPlate
             Case "IPE6"
                 IPE6_core()
         End Select
-        If T1C < TFrost Then Flagfrost4 = True
+        If T1C < TFrost Then Flagfrost4 = True Else Flagfrost4 = False
         T24C = T2C
         RH24 = RH2
         W24 = W2

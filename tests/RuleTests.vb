@@ -84,6 +84,30 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub SAMCore4StartsFromThePressuresCores2And3HandOn()
+        ' Core 4's own outlets follow its supply inlet P22 (after core 2) and its exhaust inlet
+        ' P43 (after core 3), not the unit's inlet setpoints.
+        Dim p = Rate(6, 5765.8, 1500, 3000, 3000, -10, 60, 22, 40)
+        Assert.Equal(Inner(p, "P24"), Inner(p, "P2"), 0.000001)
+        Assert.Equal(Inner(p, "P44"), Inner(p, "P4"), 0.000001)
+    End Sub
+
+    ' A heating run that frosts and condenses, then a cooling run on the same object.
+    <Theory>
+    <InlineData(8, 1000)>
+    <InlineData(6, 5765.8)>
+    Public Sub RecalculatingMatchesAFreshRating(type As Integer, side As Double)
+        Dim p = Rate(type, side, 1500, 3000, 3000, -10, 60, 22, 40)
+        Assert.True(p.Cond > 0 And p.FlagFrost)
+        p.sides = side : p.sidee = side : p.T1C = 35 : p.T3C = 24 : p.RH3 = 50
+        p.Calculs()
+        Dim fresh = Rate(type, side, 1500, 3000, 3000, 35, 60, 24, 50)
+        Assert.Equal(fresh.Cond, p.Cond)
+        Assert.Equal(fresh.FlagFrost, p.FlagFrost)
+        Assert.Equal(fresh.T2C, p.T2C)
+    End Sub
+
+    <Fact>
     Public Sub EATRGivesTheFullTransferToTheSmallerStream()
         ' Same exchanger and smaller flow: with more supply the supply side takes only
         ' Cr = 0.75 of the transfer efficiency the exhaust side takes.
