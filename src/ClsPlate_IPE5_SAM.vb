@@ -496,7 +496,7 @@ Partial Public Class ClsPlate
             K3lS = 0
 
 
-            Dim ft1CL1, ft2CL1, ft3CL1, ft4CL1, ft1HL1, ft2HL1, ft3HL1, ft4HL1 As Double
+            Dim ft1CL1, ft2CL1, ft3CL1, ft1HL1, ft2HL1, ft3HL1 As Double
 
             ' Latent effectiveness saturates at K1lS = 0.62.
             n_c_l_s = K1lS * (1 - Exp(-(effitsup1 + K3lS) * K2lS))

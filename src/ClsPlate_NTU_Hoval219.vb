@@ -163,15 +163,13 @@ ErrHandler:
                           ByVal DS As Double,
                           ByVal DE As Double) As Double
 
-        Dim Temp_s_out, Temp_s_inter, Temp_x, Temp_e_inter, Temp_e_out, Temp_xe, dump As Double
-        Dim Temp_FRO1, Temp_FR01, Temp_FR11, Temp_FR11e, Temp_FR21, Temp_FR21e As Double
+        Dim Temp_s_out, Temp_x, Temp_e_out, Temp_xe As Double
+        Dim Temp_FR21e As Double
         Dim fe2 As Double, fs3 As Double
-        Dim x As Double, HP As Double
 
         'Since the temperatures don't converge, I will cheat and use the values output by NFFC for everything 
         'except for the outlet temperatures, in which I will use my knowledge of wieghting and scaling functions
         'to solve for the outlet temperatures 
-        Dim Dh, Dh_e As Double
         'Param is the outlet to scroll EATR as a function of inlet flowrate
         'Param_e is the outlet to scroll EATR as a function of inlet flowrate
         Const Param As Double = 0.00073949
