@@ -22,7 +22,7 @@ Partial Public Class ClsPlate
             'Efficiency
             min_entre_mfm1_y_mfm3 = Math.Min(mfm1, mfm3)
             ' The fit uses the smaller of the two flows.
-            OABase = 5.59999999999999998E-08 * Math.Pow((min_entre_mfm1_y_mfm3 * 0.8644), 2) - 0.001397288 * (min_entre_mfm1_y_mfm3 * 0.8644) + 65.979394264
+            OABase = 5.6E-08 * Math.Pow((min_entre_mfm1_y_mfm3 * 0.8644), 2) - 0.001397288 * (min_entre_mfm1_y_mfm3 * 0.8644) + 65.979394264
             AE = 0.0218 * T1C - 0.763
             SEffec = OABase + AE - 2
             'Condensation YORK
