@@ -675,19 +675,19 @@ Partial Public Class ClsPlate
                         Slotws = 2.7432
                         Densitys = 0.000000467
                     Case 2.54
-                        Sloths = 2.1590000000000003
+                        Sloths = 0.085 * 25.4
                         Slotws = 2.7432
                         Densitys = 0.000000508
                     Case 3.048
                         Sloths = 2.4892
-                        Slotws = 5.206999999999999
+                        Slotws = 0.205 * 25.4
                         Densitys = 0.000000591
                     Case 4.064
                         Sloths = 3.556
-                        Slotws = 3.8099999999999996
+                        Slotws = 0.15 * 25.4
                         Densitys = 0.000000708
                     Case 5.08
-                        Sloths = 4.3180000000000005
+                        Sloths = 0.17 * 25.4
                         Slotws = 5.334
                         Densitys = 0.000000975
                     Case Else      '= 6.096

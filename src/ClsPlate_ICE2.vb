@@ -130,7 +130,7 @@ Partial Public Class ClsPlate
                 Case 276.9
                     extrusion_cote1 = 5.51688 / 1000
                     extrusion_cote2 = 15.875 / 1000
-                    couvercle_H = 0.008477249999999999
+                    couvercle_H = 0.33375 * 0.0254
                     couvercle_nb = 2
                     galette_Hmax = 457.2 / 1000
                     entrecouvercle_e = 6.35 / 1000
@@ -139,12 +139,12 @@ Partial Public Class ClsPlate
                     espaceur_hte = spacinge / 1000
 
                     papier_e = 0.2032 / 1000
-                    flute_largeurcentrecentre = 0.007873999999999999
+                    flute_largeurcentrecentre = 0.31 * 0.0254
                     espaceur_e = 0.000254
 
                 Case 304.8
                     extrusion_cote1 = 5.51688 / 1000
-                    extrusion_cote2 = 0.019049999999999997
+                    extrusion_cote2 = 0.75 * 0.0254
 
                     couvercle_H = 3.175 / 1000
                     couvercle_nb = 2
@@ -155,12 +155,12 @@ Partial Public Class ClsPlate
                     espaceur_hte = spacinge / 1000
 
                     papier_e = 0.2032 / 1000
-                    flute_largeurcentrecentre = 0.007873999999999999
+                    flute_largeurcentrecentre = 0.31 * 0.0254
                     espaceur_e = 0.000254
 
                 Case 342.9
                     extrusion_cote1 = 5.51688 / 1000
-                    extrusion_cote2 = 0.019049999999999997
+                    extrusion_cote2 = 0.75 * 0.0254
 
                     couvercle_H = 12.7 / 1000
                     couvercle_nb = 2
@@ -172,7 +172,7 @@ Partial Public Class ClsPlate
                     espaceur_hte = spacinge / 1000
 
                     papier_e = 0.2032 / 1000
-                    flute_largeurcentrecentre = 0.007873999999999999
+                    flute_largeurcentrecentre = 0.31 * 0.0254
                     espaceur_e = 0.000254
 
             End Select
@@ -188,7 +188,7 @@ Partial Public Class ClsPlate
             Select Case v2
 
                 Case 276.9
-                    ncht = 0.27177999999999997
+                    ncht = 10.7 * 0.0254
                 Case 304.8
                     ncht = 0.301625
                 Case 342.9

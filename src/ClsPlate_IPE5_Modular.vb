@@ -162,7 +162,7 @@ Partial Public Class ClsPlate
                 Case 482.6
                     ncht = 0.490998519144
                 Case 508
-                    ncht = 0.49999849199999996
+                    ncht = 19.68498 * 0.0254
                 Case 609.6
                     ncht = 0.5999981904
                 Case 635

@@ -133,14 +133,14 @@ Partial Public Class ClsPlate
 
             extrusion_cote1 = 0.023368
             extrusion_cote2 = 0.019812
-            couvercle_H = 0.022224999999999998
+            couvercle_H = 0.875 * 0.0254
             couvercle_nb = 2
-            galette_Hmax = 0.35559999999999997
+            galette_Hmax = 14 * 0.0254
             entrecouvercle_e = 0.003175
             espaceur_hts = spacings
             espaceur_hte = spacinge
             papier_e = 0.0002032
-            flute_largeurcentrecentre = 0.007873999999999999
+            flute_largeurcentrecentre = 0.31 * 0.0254
             espaceur_e = 0.000254
 
             ' This replaces the modulaire value set above the loop. The loop body always runs at
@@ -162,7 +162,7 @@ Partial Public Class ClsPlate
                 Case 482.6
                     ncht = 0.490998519144
                 Case 508, 500
-                    ncht = 0.49999849199999996
+                    ncht = 19.68498 * 0.0254
                 Case 609.6, 600
                     ncht = 0.5999981904
                 Case 635

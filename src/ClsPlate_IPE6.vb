@@ -19,23 +19,23 @@ Partial Public Class ClsPlate
         ' Lf at zero.
         Select Case sides
             Case 482.6, 500
-                Lf = 490.9819999999999
+                Lf = 19.33 * 25.4
             Case 600, 609.6
-                Lf = 599.948
+                Lf = 23.62 * 25.4
             Case 685.8
-                Lf = 700.0239999999999
+                Lf = 27.56 * 25.4
             Case 850, 863.6
-                Lf = 850.1379999999999
+                Lf = 33.47 * 25.4
             Case 1000, 1016
-                Lf = 999.9979999999999
+                Lf = 39.37 * 25.4
             Case 1219.2
-                Lf = 1199.896
+                Lf = 47.24 * 25.4
             Case 1397
-                Lf = 1400.0479999999998
+                Lf = 55.12 * 25.4
             Case 1701.8
-                Lf = 1700.0220000000002
+                Lf = 66.93 * 25.4
             Case 2006.6
-                Lf = 1999.9959999999999
+                Lf = 78.74 * 25.4
         End Select
         If Lf = 0 Then
             Err = True
@@ -48,16 +48,16 @@ Partial Public Class ClsPlate
         If Math.Abs(spacing - 2.54) < 0.0254 Then
             spacings = 0.0025
             spacinge = spacings
-        ElseIf Math.Abs(spacing - 3.0479999999999996) < 0.0254 Then
+        ElseIf Math.Abs(spacing - 0.12 * 25.4) < 0.0254 Then
             spacings = 0.0031
             spacinge = spacings
         ElseIf Math.Abs(spacing - 4.064) < 0.0254 Then
             spacings = 0.004
             spacinge = spacings
-        ElseIf Math.Abs(spacing - 3.8099999999999996) < 0.0254 Then
+        ElseIf Math.Abs(spacing - 0.15 * 25.4) < 0.0254 Then
             spacings = 0.0038
             spacinge = spacings
-        ElseIf Math.Abs(spacing - 4.571999999999999) < 0.0254 Then
+        ElseIf Math.Abs(spacing - 0.18 * 25.4) < 0.0254 Then
             spacings = 0.0045
             spacinge = spacings
         Else
@@ -93,21 +93,21 @@ Partial Public Class ClsPlate
         End If
         Select Case "IPE5"
             Case "IPE5"
-                ho = 0.022224999999999998
+                ho = 0.875 * 0.0254
                 hp = 0.003175
-                ep = 0.35559999999999997
+                ep = 14 * 0.0254
                 alpha = 0.023368
                 he = 0.019812
             Case "IPE5_no_separator"
-                ho = 0.022224999999999998
-                hp = 0.022224999999999998
+                ho = 0.875 * 0.0254
+                hp = 0.875 * 0.0254
                 ep = 1.8288
                 alpha = 0.023368
                 he = 0.019812
             Case "Gaontech"
                 ho = 0.020000000004999997
                 hp = 0.003175
-                ep = 0.35559999999999997
+                ep = 14 * 0.0254
                 alpha = 0.014999999997400001
                 he = 0.003175
         End Select
@@ -123,7 +123,7 @@ Partial Public Class ClsPlate
                 deltaP = 0.00004
             Case "Original_value"
                 deltae = 0.00008
-                deltaP = 5.9999999999999995E-05
+                deltaP = 0.06 / 1000
         End Select
 
         Dim Tm As Double = (T1C + T3C) / 2
@@ -384,7 +384,7 @@ Partial Public Class ClsPlate
         ' at 1.5 inch, giving for example 0.5 at 248.48 Pa.
         If dPMoy < 124.24 Then
             leak_factor = 1
-        ElseIf dPMoy >= 124.24 And dPMoy < 372.71999999999997 Then
+        ElseIf dPMoy >= 124.24 And dPMoy < 1.5 * 248.48 Then
             leak_factor = 1 - (dPMoy - 124.24) / 248.48
         ElseIf dPMoy >= 1.5 Then
             leak_factor = 0
