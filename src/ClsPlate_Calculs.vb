@@ -495,7 +495,7 @@ Partial Public Class ClsPlate
                     WX1 = WfromRH(1.0, fX1, PsX1, P)                                                'in kgwater/kgair
 
                     'Equations to test in Bisection Method
-                    fx = 1000 * (Te1 - X1) + cpvap * We(n, j) * (Te1 - X1)  'add water latent heast at the end, depend of gap
+                    fx = CPAIR * (Te1 - X1) + cpvap * We(n, j) * (Te1 - X1)  'add water latent heast at the end, depend of gap
                     ' Latent heat falls linearly with X in kelvin. At 273.15 K it gives -2.4267 *
                     ' 273.15 + 3164.88 = 2502 kJ/kg, and the * 1000 below turns that into J/kg.
                     tmphfg = -2.4267 * X1 + 3164.88    'latent heat of vaporization, kJ/kg (http://www.engineeringtoolbox.com/dry-saturated-steam-d_457.html)
@@ -506,7 +506,7 @@ Partial Public Class ClsPlate
                     fX2 = f(X2 - 273.15, P, X2, PsX2)                                                   '-
                     WX1 = WfromRH(1.0, fX2, PsX2, P)                                                'in kgwater/kgair
 
-                    fx = 1000 * (Te1 - X2) + cpvap * We(n, j) * (Te1 - X2)              'add water latent heast at the end, depend of gap
+                    fx = CPAIR * (Te1 - X2) + cpvap * We(n, j) * (Te1 - X2)              'add water latent heast at the end, depend of gap
                     tmphfg = -2.4267 * X2 + 3164.88    'latent heat of vaporization, kJ/kg (http://www.engineeringtoolbox.com/dry-saturated-steam-d_457.html)
                     fmid = fx + tmphfg * 1000 * (We(n, j) - WX1) - varu / mf3air * (Te1 - Ts1)
 
@@ -521,7 +521,7 @@ Partial Public Class ClsPlate
                             fX2 = f(X2 - 273.15, P, X2, PsX2)                                                   '-
                             WX1 = WfromRH(1.0, fX2, PsX2, P)                                                    'in kgwater/kgair
 
-                            fx = 1000 * (Te1 - X2) + cpvap * We(n, j) * (Te1 - X2)       'add water latent heast at the end, depend of gap
+                            fx = CPAIR * (Te1 - X2) + cpvap * We(n, j) * (Te1 - X2)       'add water latent heast at the end, depend of gap
                             tmphfg = -2.4267 * X2 + 3164.88    'latent heat of vaporization, kJ/kg (http://www.engineeringtoolbox.com/dry-saturated-steam-d_457.html)
                             fmid = fx + tmphfg * 1000 * (We(n, j) - WX1) - varu / mf3air * (Te1 - Ts1)
                         Loop
@@ -547,7 +547,7 @@ Partial Public Class ClsPlate
                         fxmid = f(xmid - 273.15, P, xmid, Psxmid)                                                   '-
                         WX1 = WfromRH(1.0, fxmid, Psxmid, P)                                                    'in kgwater/kgair
 
-                        fx = 1000 * (Te1 - xmid) + cpvap * We(n, j) * (Te1 - xmid)     'add water latent heast at the end, depend of gap
+                        fx = CPAIR * (Te1 - xmid) + cpvap * We(n, j) * (Te1 - xmid)     'add water latent heast at the end, depend of gap
                         tmphfg = -2.4267 * xmid + 3164.88    'latent heat of vaporization, kJ/kg (http://www.engineeringtoolbox.com/dry-saturated-steam-d_457.html)
                         fmid = fx + tmphfg * 1000 * (We(n, j) - WX1) - varu / mf3air * (Te1 - Ts1)
 
