@@ -205,7 +205,7 @@ Partial Public Class ClsPlate
         exitloop = False
         it = 0
         Dim dPMoyabs As Double
-        Dim sdhsdhe As Double, delta_dhe As Double
+        Dim delta_dhs As Double, delta_dhe As Double
         Dim Qs_tot As Double, Qe_tot As Double, NTU_l As Double, Cr As Double
         Do While exitloop = False
             it = it + 1
@@ -235,16 +235,16 @@ Partial Public Class ClsPlate
             If (dPMoy < 0) Then
                 dPMoyabs = -dPMoy
                 delta_dhe = bT * (1 - Math.Exp(-aT * dPMoyabs))
-                sdhsdhe = bN * (1 - Math.Exp(-aN * dPMoyabs))
+                delta_dhs = bN * (1 - Math.Exp(-aN * dPMoyabs))
             ElseIf (dPMoy >= 0) Then
-                sdhsdhe = bT * (1 - Math.Exp(-aT * dPMoy))
+                delta_dhs = bT * (1 - Math.Exp(-aT * dPMoy))
                 delta_dhe = bN * (1 - Math.Exp(-aN * dPMoy))
             End If
 
-            If sdhsdhe < 0 Then sdhsdhe = 0
+            If delta_dhs < 0 Then delta_dhs = 0
             If delta_dhe < 0 Then delta_dhe = 0
 
-            Dhs = Dh - sdhsdhe
+            Dhs = Dh - delta_dhs
             Dhe = Dh - delta_dhe
 
             Dim kDhs As Double = Dhs / Dh
