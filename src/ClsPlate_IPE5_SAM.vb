@@ -396,98 +396,98 @@ Partial Public Class ClsPlate
             '---------------------------------------------------------------------------------------------
             'calcul éffectiveness paper moisture
 
-            Dim TAHRIstdAirflowCalculation As Double(,) = New Double(4, 1) {}
+            Dim coefs As Double(,) = New Double(4, 1) {}
 
-            Dim TAHRIstdHinlette1 As Double
-            Dim TAHRIstdHinleteOhmega1 As Double
+            Dim T_ref As Double
+            Dim W_ref As Double
 
             'estimation temperature entrée AHRI standard ou réelle
-            Dim Tairs As Double
-            Dim HumRatios As Double
+            Dim Tmoy_ref As Double
+            Dim Wmoy_ref As Double
 
             ' The reference inlet depends on which side is warmer: 24.0 °C / 0.0093317 when T1C >
             ' T3C, else 21.1 °C / 0.0075017.
             If T1C > T3C Then
-                TAHRIstdHinlette1 = 24.0
-                TAHRIstdHinleteOhmega1 = 0.0093317
+                T_ref = 24.0
+                W_ref = 0.0093317
 
             Else
-                TAHRIstdHinlette1 = 21.1
-                TAHRIstdHinleteOhmega1 = 0.0075017
+                T_ref = 21.1
+                W_ref = 0.0075017
 
             End If
 
 
-            ' The selector is fixed, so Tairs and HumRatios always average the inlet with the
+            ' The selector is fixed, so Tmoy_ref and Wmoy_ref always average the inlet with the
             ' reference values.
-            Dim methodeTAHRISTD As String = "standard_AHRI"
-            Select Case methodeTAHRISTD
+            Dim methode_ref As String = "standard_AHRI"
+            Select Case methode_ref
                 Case "vrai"
-                    Tairs = (T1C + T3C) / 2
-                    HumRatios = (W1 + W3) / 2
+                    Tmoy_ref = (T1C + T3C) / 2
+                    Wmoy_ref = (W1 + W3) / 2
                 Case "standard_AHRI"
-                    Tairs = (T1C + TAHRIstdHinlette1) / 2
-                    HumRatios = (W1 + TAHRIstdHinleteOhmega1) / 2
+                    Tmoy_ref = (T1C + T_ref) / 2
+                    Wmoy_ref = (W1 + W_ref) / 2
             End Select
 
 
-            Dim Tairsk As Double = Tairs + 273.15
-            Dim Psat As Double = Ps(Tairsk)
-            ' Saturation humidity ratio, so rhs_tahri is W over Wsat rather than relative
+            Dim Tmoy_refK As Double = Tmoy_ref + 273.15
+            Dim Pws_ref As Double = Ps(Tmoy_refK)
+            ' Saturation humidity ratio, so phi is W over Wsat rather than relative
             ' humidity.
-            Dim pAsat As Double = 0.621945 * Psat / (P - Psat)
+            Dim Ws_ref As Double = 0.621945 * Pws_ref / (P - Pws_ref)
 
-            Dim rhs_tahri = HumRatios / pAsat
+            Dim phi = Wmoy_ref / Ws_ref
 
-            Dim rhs_tahri_limite1 = 0.348
-            Dim rhs_tahri_limite2 = 0.4914
-            Dim rhs_tahri_limite3 = 0.6517
+            Dim phi_min = 0.348
+            Dim phi_lim = 0.4914
+            Dim phi_max = 0.6517
 
 
             Select Case "ne_depasse_pas_AHRI_std"
                 Case "plus_que_AHRI_std"
-                    rhs_tahri_limite2 = rhs_tahri_limite3
+                    phi_lim = phi_max
             End Select
 
             ' Below limite1 the value is kept as is. Above limite2 it is clamped only when T1C >
             ' 20; otherwise the cap is limite3. Example: 0.7 becomes 0.4914 at T1C 25, and 0.6517
             ' at T1C 15.
-            If rhs_tahri < rhs_tahri_limite1 Then
+            If phi < phi_min Then
 
-            ElseIf rhs_tahri > rhs_tahri_limite2 And T1C > 20 Then
-                rhs_tahri = rhs_tahri_limite2
-            ElseIf rhs_tahri > rhs_tahri_limite3 Then
-                rhs_tahri = rhs_tahri_limite3
+            ElseIf phi > phi_lim And T1C > 20 Then
+                phi = phi_lim
+            ElseIf phi > phi_max Then
+                phi = phi_max
             End If
 
 
             'airflow
-            TAHRIstdAirflowCalculation(1, 1) = -4452.9
-            TAHRIstdAirflowCalculation(2, 1) = 9102
-            TAHRIstdAirflowCalculation(3, 1) = -6299.6
-            TAHRIstdAirflowCalculation(4, 1) = 1472.3
-            Dim effspaptsix As Double = TAHRIstdAirflowCalculation(1, 1) * rhs_tahri ^ 3 + TAHRIstdAirflowCalculation(2, 1) * rhs_tahri ^ 2 + TAHRIstdAirflowCalculation(3, 1) * rhs_tahri ^ 1 + TAHRIstdAirflowCalculation(4, 1)
+            coefs(1, 1) = -4452.9
+            coefs(2, 1) = 9102
+            coefs(3, 1) = -6299.6
+            coefs(4, 1) = 1472.3
+            Dim Rmem As Double = coefs(1, 1) * phi ^ 3 + coefs(2, 1) * phi ^ 2 + coefs(3, 1) * phi ^ 1 + coefs(4, 1)
 
-            Dim supermeanlimite_velocity_TAHRI_equalizer = 0.00085502
-            Dim supermeanlimite_velocity_TAHRI As Double = hl * supermeanlimite_velocity_TAHRI_equalizer
+            Dim conv_lat = 0.00085502
+            Dim U_lat As Double = hl * conv_lat
 
-            ' Algebraically this is hl / (1 + effspaptsix * hl * 0.00085502). The primed NTUs
+            ' Algebraically this is hl / (1 + Rmem * hl * 0.00085502). NTUs_lat_h and NTUe_lat_h
             ' below are therefore NTUsl and NTUel reduced by that same factor.
-            Dim supermeanlimite_effNu_TAHRI As Double = 1 / (effspaptsix + 1 / supermeanlimite_velocity_TAHRI) / supermeanlimite_velocity_TAHRI_equalizer
-            Dim NTUsprime_limite As Double = NTUsl * supermeanlimite_effNu_TAHRI / hl
-            Dim NTUeprime_limite As Double = NTUel * supermeanlimite_effNu_TAHRI / hl
+            Dim Ueff_lat_h As Double = 1 / (Rmem + 1 / U_lat) / conv_lat
+            Dim NTUs_lat_h As Double = NTUsl * Ueff_lat_h / hl
+            Dim NTUe_lat_h As Double = NTUel * Ueff_lat_h / hl
 
 
             'humidity
-            TAHRIstdAirflowCalculation(1, 1) = -2206.3
-            TAHRIstdAirflowCalculation(2, 1) = 4514.64
-            TAHRIstdAirflowCalculation(3, 1) = -3129.55
-            TAHRIstdAirflowCalculation(4, 1) = 709.5
-            effspaptsix = TAHRIstdAirflowCalculation(1, 1) * rhs_tahri ^ 3 + TAHRIstdAirflowCalculation(2, 1) * rhs_tahri ^ 2 + TAHRIstdAirflowCalculation(3, 1) * rhs_tahri ^ 1 + TAHRIstdAirflowCalculation(4, 1)
-            Dim effspaprimehumiditysix As Double = 1 / (effspaptsix + 1 / supermeanlimite_velocity_TAHRI) / supermeanlimite_velocity_TAHRI_equalizer
+            coefs(1, 1) = -2206.3
+            coefs(2, 1) = 4514.64
+            coefs(3, 1) = -3129.55
+            coefs(4, 1) = 709.5
+            Rmem = coefs(1, 1) * phi ^ 3 + coefs(2, 1) * phi ^ 2 + coefs(3, 1) * phi ^ 1 + coefs(4, 1)
+            Dim Ueff_lat_c As Double = 1 / (Rmem + 1 / U_lat) / conv_lat
 
-            Dim effitsup1 = NTUsl * effspaprimehumiditysix / hl
-            Dim effiteup1 = NTUel * effspaprimehumiditysix / hl
+            Dim NTUs_lat_c = NTUsl * Ueff_lat_c / hl
+            Dim NTUe_lat_c = NTUel * Ueff_lat_c / hl
 
 
             '---------------
@@ -496,64 +496,64 @@ Partial Public Class ClsPlate
             K3lS = 0
 
 
-            Dim ft1CL1, ft2CL1, ft3CL1, ft1HL1, ft2HL1, ft3HL1 As Double
+            Dim k1s, k2s, k3s, k1lh, k2lh, k3lh As Double
 
             ' Latent effectiveness saturates at K1lS = 0.62.
-            n_c_l_s = K1lS * (1 - Exp(-(effitsup1 + K3lS) * K2lS))
-            n_c_l_e = K1lS * (1 - Exp(-(effiteup1 + K3lS) * K2lS))
+            n_c_l_s = K1lS * (1 - Exp(-(NTUs_lat_c + K3lS) * K2lS))
+            n_c_l_e = K1lS * (1 - Exp(-(NTUe_lat_c + K3lS) * K2lS))
 
             pivot = 2.25
             ' The two coefficient sets nearly meet at the pivot: at NTU 2.25 both give about
             ' 0.684.
             If NTUs > pivot Then
-                ft1CL1 = 0.76
-                ft2CL1 = 0.438
-                ft3CL1 = 3
+                k1s = 0.76
+                k2s = 0.438
+                k3s = 3
             Else
-                ft1CL1 = 0.759
-                ft2CL1 = 1.028
-                ft3CL1 = 0
+                k1s = 0.759
+                k2s = 1.028
+                k3s = 0
             End If
-            n_c_s_s = ft1CL1 * (1 - Exp(-(NTUs + ft3CL1) * ft2CL1))
+            n_c_s_s = k1s * (1 - Exp(-(NTUs + k3s) * k2s))
             If NTUe > pivot Then
-                ft1CL1 = 0.76
-                ft2CL1 = 0.438
-                ft3CL1 = 3
+                k1s = 0.76
+                k2s = 0.438
+                k3s = 3
             Else
-                ft1CL1 = 0.759
-                ft2CL1 = 1.028
-                ft3CL1 = 0
+                k1s = 0.759
+                k2s = 1.028
+                k3s = 0
             End If
-            n_c_s_e = ft1CL1 * (1 - Exp(-(NTUe + ft3CL1) * ft2CL1))
+            n_c_s_e = k1s * (1 - Exp(-(NTUe + k3s) * k2s))
 
-            ft1HL1 = 0.65
-            ft2HL1 = 0.9 / 1
-            ft3HL1 = 0 / 1
+            k1lh = 0.65
+            k2lh = 0.9
+            k3lh = 0
 
-            n_h_l_s = ft1HL1 * (1 - Exp(-(NTUsprime_limite + ft3HL1) * ft2HL1))
-            n_h_l_e = ft1HL1 * (1 - Exp(-(NTUeprime_limite + ft3HL1) * ft2HL1))
+            n_h_l_s = k1lh * (1 - Exp(-(NTUs_lat_h + k3lh) * k2lh))
+            n_h_l_e = k1lh * (1 - Exp(-(NTUe_lat_h + k3lh) * k2lh))
             ' At NTU 3.5 both coefficient sets give about 0.710.
             pivot = 3.5
             If NTUs > pivot Then
-                ft1CL1 = 0.742
-                ft2CL1 = 0.7 / 1
-                ft3CL1 = 1
+                k1s = 0.742
+                k2s = 0.7
+                k3s = 1
             Else
-                ft1CL1 = 0.718
-                ft2CL1 = 1.285 / 1
-                ft3CL1 = 0
+                k1s = 0.718
+                k2s = 1.285
+                k3s = 0
             End If
-            n_h_s_s = ft1CL1 * (1 - Exp(-(NTUs + ft3CL1) * ft2CL1))
+            n_h_s_s = k1s * (1 - Exp(-(NTUs + k3s) * k2s))
             If NTUe > pivot Then
-                ft1CL1 = 0.742
-                ft2CL1 = 0.7 / 1
-                ft3CL1 = 1
+                k1s = 0.742
+                k2s = 0.7
+                k3s = 1
             Else
-                ft1CL1 = 0.718
-                ft2CL1 = 1.285 / 1
-                ft3CL1 = 0
+                k1s = 0.718
+                k2s = 1.285
+                k3s = 0
             End If
-            n_h_s_e = ft1CL1 * (1 - Exp(-(NTUe + ft3CL1) * ft2CL1))
+            n_h_s_e = k1s * (1 - Exp(-(NTUe + k3s) * k2s))
             '---------------------------------------------------------------------------------------------
             If P1 = 0 And P3prem = 0 Then
                 P3 = -dps
@@ -572,29 +572,29 @@ Partial Public Class ClsPlate
             dPMax = Max(Max(Abs(dP1), Abs(dP2)), Max(Abs(dP3), Abs(dP4)))
         End While
 
-        Dim E1IPE5 = Enthalpy(T3C, W1)
-        Dim alpha2ee = (E1IPE5 - E1) / (E3 - E1)
-        Dim alpha1ee = (E3 - E1IPE5) / (E3 - E1)
+        Dim Enthalpy_ref = Enthalpy(T3C, W1)
+        Dim fraction_E1 = (Enthalpy_ref - E1) / (E3 - E1)
+        Dim fraction_E3 = (E3 - Enthalpy_ref) / (E3 - E1)
         '---------------------------------------------------------------------------------------------
-        Dim effspas, effspae, effees, effaas1 As Double
+        Dim n_lat_s, n_lat_e, n_sens_s, n_sens_e As Double
         ' Blends the heating set (below 2.2 °C) into the cooling set (above 34.4 °C). Example: T1C
         ' 18.3 gives x = 0.5.
         If T1C < 2.2 Then
-            effspas = n_h_l_s
-            effspae = n_h_l_e
-            effees = n_h_s_s
-            effaas1 = n_h_s_e
+            n_lat_s = n_h_l_s
+            n_lat_e = n_h_l_e
+            n_sens_s = n_h_s_s
+            n_sens_e = n_h_s_e
         ElseIf T1C > 34.4 Then
-            effspas = n_c_l_s
-            effspae = n_c_l_e
-            effees = n_c_s_s
-            effaas1 = n_c_s_e
+            n_lat_s = n_c_l_s
+            n_lat_e = n_c_l_e
+            n_sens_s = n_c_s_s
+            n_sens_e = n_c_s_e
         Else
             x = (T1C - 2.2) / 32.2
-            effspas = n_h_l_s * (1 - x) + n_c_l_s * x
-            effspae = n_h_l_e * (1 - x) + n_c_l_e * x
-            effees = n_h_s_s * (1 - x) + n_c_s_s * x
-            effaas1 = n_h_s_e * (1 - x) + n_c_s_e * x
+            n_lat_s = n_h_l_s * (1 - x) + n_c_l_s * x
+            n_lat_e = n_h_l_e * (1 - x) + n_c_l_e * x
+            n_sens_s = n_h_s_s * (1 - x) + n_c_s_s * x
+            n_sens_e = n_h_s_e * (1 - x) + n_c_s_e * x
         End If
 
 
@@ -606,18 +606,18 @@ Partial Public Class ClsPlate
         ' The side with the smaller mass flow gets its effectiveness from NTU at CR ≤ 1, and the
         ' other side is that value times CR.
         If CR <= 1 Then
-            NTU1 = NTU_INV(effspas, 1)
+            NTU1 = NTU_INV(n_lat_s, 1)
             epsls = NTU(NTU1, CR)
             epsle = epsls * CR
-            NTU1 = NTU_INV(effees, 1)
+            NTU1 = NTU_INV(n_sens_s, 1)
             epsss = NTU(NTU1, CR)
             epsse = epsss * CR
         Else
             CR = 1 / CR
-            NTU1 = NTU_INV(effspae, 1)
+            NTU1 = NTU_INV(n_lat_e, 1)
             epsle = NTU(NTU1, CR)
             epsls = epsle * CR
-            NTU1 = NTU_INV(effaas1, 1)
+            NTU1 = NTU_INV(n_sens_e, 1)
             epsse = NTU(NTU1, CR)
             epsss = epsse * CR
 
@@ -680,32 +680,32 @@ Partial Public Class ClsPlate
         End If
 
 
-        Dim Pdinduit1, Pdinduit2, Pdinduit3, Pdinduit4 As Double
+        Dim leak1, leak2, leak3, leak4 As Double
         ' Leakage is proportional to |dP| below 1241 and capped near 1241 * 0.000000053686 above
         ' it. The test uses the signed dP, so large negative values stay in the proportional
         ' branch.
         If dP1 < 1241 Then
-            Pdinduit1 = Sign(-dP1) * 0.000000053686 * Abs(-dP1) * espaceur_nb * 2 * modulaire / (4)
+            leak1 = Sign(-dP1) * 0.000000053686 * Abs(-dP1) * espaceur_nb * 2 * modulaire / (4)
         Else
-            Pdinduit1 = Sign(-dP1) * 0.0000665705622165804 * espaceur_nb * 2 * modulaire / (4)
+            leak1 = Sign(-dP1) * 0.0000665705622165804 * espaceur_nb * 2 * modulaire / (4)
         End If
 
         If dP2 < 1241 Then
-            Pdinduit2 = Sign(-dP2) * 0.000000053686 * Abs(-dP2) * espaceur_nb * 2 * modulaire / (4)
+            leak2 = Sign(-dP2) * 0.000000053686 * Abs(-dP2) * espaceur_nb * 2 * modulaire / (4)
         Else
-            Pdinduit2 = Sign(-dP2) * 0.0000665705622165804 * espaceur_nb * 2 * modulaire / (4)
+            leak2 = Sign(-dP2) * 0.0000665705622165804 * espaceur_nb * 2 * modulaire / (4)
         End If
 
         If dP3 < 1241 Then
-            Pdinduit3 = Sign(-dP3) * 0.000000053686 * Abs(-dP3) * espaceur_nb * 2 * modulaire / (4)
+            leak3 = Sign(-dP3) * 0.000000053686 * Abs(-dP3) * espaceur_nb * 2 * modulaire / (4)
         Else
-            Pdinduit3 = Sign(-dP3) * 0.0000665705622165804 * espaceur_nb * 2 * modulaire / (4)
+            leak3 = Sign(-dP3) * 0.0000665705622165804 * espaceur_nb * 2 * modulaire / (4)
         End If
 
         If dP4 < 1241 Then
-            Pdinduit4 = Sign(-dP4) * 0.000000053686 * Abs(-dP4) * espaceur_nb * 2 * modulaire / (4)
+            leak4 = Sign(-dP4) * 0.000000053686 * Abs(-dP4) * espaceur_nb * 2 * modulaire / (4)
         Else
-            Pdinduit4 = Sign(-dP4) * 0.0000665705622165804 * espaceur_nb * 2 * modulaire / (4)
+            leak4 = Sign(-dP4) * 0.0000665705622165804 * espaceur_nb * 2 * modulaire / (4)
         End If
 
 
@@ -718,31 +718,30 @@ Partial Public Class ClsPlate
         Dim Pvenuri4 = intercept * (A / 4) * -dP4
 
         'cumulative losses
-        Dim lossesCY = Pdinduit1 + Pvenuri1 + Pdinduit2 + Pvenuri2 + Pdinduit3 + Pvenuri3 + Pdinduit4 + Pvenuri4
+        Dim leak_tot = leak1 + Pvenuri1 + leak2 + Pvenuri2 + leak3 + Pvenuri3 + leak4 + Pvenuri4
 
-        Dim stillAcesible = -lossesCY
-        ' This is 1 - lossesCY / flow, with flow doubled when modulaire = 4. Example: losses 0.01
+        ' This is 1 - leak_tot / flow, with flow doubled when modulaire = 4. Example: losses 0.01
         ' over flow 0.5 gives 0.98. Negative losses give a value above 1.
-        OACF = (stillAcesible + IIf(modulaire = 4, DebitMoys * 2, DebitMoys)) / IIf(modulaire = 4, DebitMoys * 2, DebitMoys)
+        OACF = (-leak_tot + IIf(modulaire = 4, DebitMoys * 2, DebitMoys)) / IIf(modulaire = 4, DebitMoys * 2, DebitMoys)
 
         ' At dPMoy = 0 this is 0.000195. At dPMoy = -250 it is about 0.0002158.
-        Dim InterceptForced = 0.0000000833 * -dPMoy + 0.000195
-        Dim NTUsforced = InterceptForced * A * rho1 / ecoulement_ms
-        Dim NTUeforced = InterceptForced * A * rho3 / ecoulement_me
+        Dim eatr_coef = 0.0000000833 * -dPMoy + 0.000195
+        Dim NTU_eatr_s = eatr_coef * A * rho1 / ecoulement_ms
+        Dim NTU_eatr_e = eatr_coef * A * rho3 / ecoulement_me
         CR = ecoulement_ms / ecoulement_me
 
-        Dim effsforced, effeforced As Double
+        Dim eff_eatr_s, eff_eatr_e As Double
         If CR <= 1 Then
-            effsforced = NTU(NTUsforced, CR)
-            effeforced = effsforced * CR
+            eff_eatr_s = NTU(NTU_eatr_s, CR)
+            eff_eatr_e = eff_eatr_s * CR
         Else
             CR = 1 / CR
-            effeforced = NTU(NTUeforced, CR)
-            effsforced = effeforced * CR
+            eff_eatr_e = NTU(NTU_eatr_e, CR)
+            eff_eatr_s = eff_eatr_e * CR
         End If
 
         ' Scaled to percent.
-        EATR = eatr0(effsforced, effeforced, Pdinduit1, Pdinduit2, Pdinduit3, Pdinduit4, IIf(modulaire = 4, DebitMoys * 2, DebitMoys), IIf(modulaire = 4, DebitMoye * 2, DebitMoye)) * 100
+        EATR = eatr0(eff_eatr_s, eff_eatr_e, leak1, leak2, leak3, leak4, IIf(modulaire = 4, DebitMoys * 2, DebitMoys), IIf(modulaire = 4, DebitMoye * 2, DebitMoye)) * 100
 
         ' -----------Frost points---------------
 
