@@ -374,182 +374,182 @@ Partial Public Class ClsPlate
             End If
 
             ' Series combination of the two film coefficients. Example: 30 and 30 give 15.
-            Dim h_rech As Double = 1 / (1 / hfinal_senss + 1 / hfinal_sense)
-            Dim h_exh As Double = 1 / (1 / hfinal_lats + 1 / hfinal_late)
+            Dim Req_sens As Double = 1 / (1 / hfinal_senss + 1 / hfinal_sense)
+            Dim Req_lat As Double = 1 / (1 / hfinal_lats + 1 / hfinal_late)
             Dim Cp As Double = 1004
             ' The smaller of the two area estimates is used for every NTU.
             A = Math.Min(media_A_echanges, media_A_echangee)
-            Dim ntu_as As Double = h_rech * A / ecoulement_ms / Cp
-            Dim ntu_ae As Double = h_rech * A / ecoulement_me / Cp
-            Dim ntu_ls As Double = h_exh * A / ecoulement_ms / Cp
-            Dim ntu_le As Double = h_exh * A / ecoulement_me / Cp
+            Dim NTUs_sens As Double = Req_sens * A / ecoulement_ms / Cp
+            Dim NTUe_sens As Double = Req_sens * A / ecoulement_me / Cp
+            Dim NTUs_lat As Double = Req_lat * A / ecoulement_ms / Cp
+            Dim NTUe_lat As Double = Req_lat * A / ecoulement_me / Cp
 
-            Dim k_plaque_eh_aluminium As Double
-            Dim hlam_k_plaque_eh_aluminium As Double
-            Dim ntu_ali_eh As Double
+            Dim conv_lat As Double
+            Dim U_lat As Double
+            Dim Ueff_lat As Double
 
-            Dim generic_input(4, 1) As Double
-            Dim T, Tdb, RH, W As Double
-            Dim pv, phi, hum, ntu_lcom_ae, ntu_lcom_as, ntu_lcom_le, ntu_lcom_ls As Double
-            Dim Ts1R As Double
-            Dim Td1R As Double
-            Dim ok As String
+            Dim coefs(4, 1) As Double
+            Dim Tmoy_refK, Tmoy_ref, Rmem, Wmoy_ref As Double
+            Dim Pws_ref, Ws_ref, phi, NTUe_lat_h, NTUs_lat_h, NTUe_lat_c, NTUs_lat_c As Double
+            Dim T_ref As Double
+            Dim W_ref As Double
+            Dim methode_ref As String
 
-            ' Tdb and W average the outdoor state with these reference values, because ok is set
-            ' to "standard_AHRI" just below.
+            ' Tmoy_ref and Wmoy_ref average the outdoor state with these reference values, because
+            ' methode_ref is set to "standard_AHRI" just below.
             If T1C > T3C Then
-                Ts1R = 24
-                Td1R = 0.0093317
+                T_ref = 24
+                W_ref = 0.0093317
             Else
-                Ts1R = 21.1
-                Td1R = 0.0075017
+                T_ref = 21.1
+                W_ref = 0.0075017
             End If
 
-            ok = "standard_AHRI"
+            methode_ref = "standard_AHRI"
 
-            If ok = "vrai" Then
-                Tdb = (T1C + T3C) / 2
-                W = (W1 + W3) / 2
+            If methode_ref = "vrai" Then
+                Tmoy_ref = (T1C + T3C) / 2
+                Wmoy_ref = (W1 + W3) / 2
             Else
-                If ok = "standard_AHRI" Then
-                    Tdb = (T1C + Ts1R) / 2
-                    W = (W1 + Td1R) / 2
+                If methode_ref = "standard_AHRI" Then
+                    Tmoy_ref = (T1C + T_ref) / 2
+                    Wmoy_ref = (W1 + W_ref) / 2
                 End If
             End If
 
-            T = Tdb + 273.15
-            pv = Ps(T)
-            ' 0.621945 times pv / (P - pv) is the saturation humidity ratio at Tdb, so hum is W
-            ' relative to saturation. This requires P > pv.
-            phi = 0.621945 * pv / (P - pv)
-            hum = W / phi
+            Tmoy_refK = Tmoy_ref + 273.15
+            Pws_ref = Ps(Tmoy_refK)
+            ' 0.621945 times Pws_ref / (P - Pws_ref) is the saturation humidity ratio at Tmoy_ref, so
+            ' phi is Wmoy_ref relative to saturation. This requires P > Pws_ref.
+            Ws_ref = 0.621945 * Pws_ref / (P - Pws_ref)
+            phi = Wmoy_ref / Ws_ref
 
-            Dim um1F0 As Double = 0.348
-            Dim um2F0 As Double = 0.4914
-            Dim um3F0 As Double = 0.6517
-            Dim typeF0 As String = "ne_depasse_pas_AHRI_std"
-            If typeF0 = "plus_que_AHRI_std" Then um2F0 = um3F0
+            Dim phi_min As Double = 0.348
+            Dim phi_lim As Double = 0.4914
+            Dim phi_max As Double = 0.6517
+            Dim limite_AHRI As String = "ne_depasse_pas_AHRI_std"
+            If limite_AHRI = "plus_que_AHRI_std" Then phi_lim = phi_max
 
-            ' Below 0.348, hum is left as it is. At or above 0.348 it is capped at 0.4914 when T1C
+            ' Below 0.348, phi is left as it is. At or above 0.348 it is capped at 0.4914 when T1C
             ' > 20, otherwise at 0.6517.
-            If hum >= um1F0 Then
-                If hum > um2F0 And T1C > 20 Then
-                    hum = um2F0
+            If phi >= phi_min Then
+                If phi > phi_lim And T1C > 20 Then
+                    phi = phi_lim
                 Else
-                    If hum > um3F0 Then hum = um3F0
+                    If phi > phi_max Then phi = phi_max
                 End If
             End If
 
-            generic_input(1, 1) = -4452.9
-            generic_input(2, 1) = 9102
-            generic_input(3, 1) = -6299.6
-            generic_input(4, 1) = 1472.3
+            coefs(1, 1) = -4452.9
+            coefs(2, 1) = 9102
+            coefs(3, 1) = -6299.6
+            coefs(4, 1) = 1472.3
 
-            ' RH here is this cubic value, not RH3. Example: hum = 0.4 gives 123.79 with these
-            ' coefficients, and 38.82 with the second set below.
-            RH = generic_input(1, 1) * hum ^ 3 + generic_input(2, 1) * hum ^ 2 + generic_input(3, 1) * hum ^ 1 + generic_input(4, 1)
-            k_plaque_eh_aluminium = 0.00085502
+            ' Rmem is this cubic value. Example: phi = 0.4 gives 123.79 with these coefficients, and
+            ' 38.82 with the second set below.
+            Rmem = coefs(1, 1) * phi ^ 3 + coefs(2, 1) * phi ^ 2 + coefs(3, 1) * phi ^ 1 + coefs(4, 1)
+            conv_lat = 0.00085502
 
-            hlam_k_plaque_eh_aluminium = h_exh * k_plaque_eh_aluminium
-            ' This equals h_exh / (1 + RH * h_exh * k_plaque_eh_aluminium), so each ntu_lcom value
-            ' is the air-side latent NTU divided by 1 + RH*h*k. Example: h_exh = 15 and RH =
+            U_lat = Req_lat * conv_lat
+            ' This equals Req_lat / (1 + Rmem * Req_lat * conv_lat), so each NTU*_lat_h and _c value
+            ' is the air-side latent NTU divided by 1 + Rmem*h*k. Example: Req_lat = 15 and Rmem =
             ' 123.79 give h*k = 0.012825 and a factor of 1/2.588, about 0.386.
-            ntu_ali_eh = 1 / (RH + 1 / hlam_k_plaque_eh_aluminium) / k_plaque_eh_aluminium
-            ntu_lcom_as = (ntu_ls * ntu_ali_eh / h_exh)
-            ntu_lcom_ae = (ntu_le * ntu_ali_eh / h_exh)
+            Ueff_lat = 1 / (Rmem + 1 / U_lat) / conv_lat
+            NTUs_lat_h = (NTUs_lat * Ueff_lat / Req_lat)
+            NTUe_lat_h = (NTUe_lat * Ueff_lat / Req_lat)
 
 
-            ' The second fit feeds ntu_lcom_ls and ntu_lcom_le, which drive n_c_l_s and n_c_l_e.
+            ' The second fit feeds NTUs_lat_c and NTUe_lat_c, which drive n_c_l_s and n_c_l_e.
             ' The first fit feeds n_h_l_s and n_h_l_e.
-            generic_input(1, 1) = -2206.3
-            generic_input(2, 1) = 4514.64
-            generic_input(3, 1) = -3129.55
-            generic_input(4, 1) = 709.5
-            RH = generic_input(1, 1) * hum ^ 3 + generic_input(2, 1) * hum ^ 2 + generic_input(3, 1) * hum ^ 1 + generic_input(4, 1)
-            k_plaque_eh_aluminium = 0.00085502
+            coefs(1, 1) = -2206.3
+            coefs(2, 1) = 4514.64
+            coefs(3, 1) = -3129.55
+            coefs(4, 1) = 709.5
+            Rmem = coefs(1, 1) * phi ^ 3 + coefs(2, 1) * phi ^ 2 + coefs(3, 1) * phi ^ 1 + coefs(4, 1)
+            conv_lat = 0.00085502
 
-            hlam_k_plaque_eh_aluminium = h_exh * k_plaque_eh_aluminium
-            ntu_ali_eh = 1 / (RH + 1 / hlam_k_plaque_eh_aluminium) / k_plaque_eh_aluminium
-            ntu_lcom_ls = (ntu_ls * ntu_ali_eh / h_exh)
-            ntu_lcom_le = (ntu_le * ntu_ali_eh / h_exh)
+            U_lat = Req_lat * conv_lat
+            Ueff_lat = 1 / (Rmem + 1 / U_lat) / conv_lat
+            NTUs_lat_c = (NTUs_lat * Ueff_lat / Req_lat)
+            NTUe_lat_c = (NTUe_lat * Ueff_lat / Req_lat)
 
             K1lS = 0.62
             K2lS = 0.47
             K3lS = 0
 
-            n_c_l_s = K1lS * (1 - Math.Exp(-(ntu_lcom_ls + K3lS) * K2lS))
-            n_c_l_e = K1lS * (1 - Math.Exp(-(ntu_lcom_le + K3lS) * K2lS))
+            n_c_l_s = K1lS * (1 - Math.Exp(-(NTUs_lat_c + K3lS) * K2lS))
+            n_c_l_e = K1lS * (1 - Math.Exp(-(NTUe_lat_c + K3lS) * K2lS))
 
             pivot = 2.25
-            Dim ash As Double
-            Dim as_ As Double
-            Dim bs_ As Double
+            Dim k1s As Double
+            Dim k2s As Double
+            Dim k3s As Double
             ' The two branches meet at the pivot. At NTU 2.25 the low branch gives 0.6839 and the
             ' high branch gives 0.6838.
-            If ntu_as > pivot Then
-                ash = 0.76
-                as_ = 0.438
-                bs_ = 3
+            If NTUs_sens > pivot Then
+                k1s = 0.76
+                k2s = 0.438
+                k3s = 3
             Else
-                ash = 0.759
-                as_ = 1.028
-                bs_ = 0
+                k1s = 0.759
+                k2s = 1.028
+                k3s = 0
 
             End If
 
-            n_c_s_s = ash * (1 - Math.Exp(-(ntu_as + bs_) * as_))
+            n_c_s_s = k1s * (1 - Math.Exp(-(NTUs_sens + k3s) * k2s))
 
-            If ntu_ae > pivot Then
-                ash = 0.76
-                as_ = 0.438
-                bs_ = 3
+            If NTUe_sens > pivot Then
+                k1s = 0.76
+                k2s = 0.438
+                k3s = 3
 
             Else
-                ash = 0.759
-                as_ = 1.028
-                bs_ = 0
+                k1s = 0.759
+                k2s = 1.028
+                k3s = 0
 
             End If
-            n_c_s_e = ash * (1 - Math.Exp(-(ntu_ae + bs_) * as_))
+            n_c_s_e = k1s * (1 - Math.Exp(-(NTUe_sens + k3s) * k2s))
 
 
-            Dim af As Double = 0.65
-            Dim bf As Double = 0.9
-            Dim cf As Double = 0
-            n_h_l_s = af * (1 - Math.Exp(-(ntu_lcom_as + cf) * bf))
-            n_h_l_e = af * (1 - Math.Exp(-(ntu_lcom_ae + cf) * bf))
+            Dim k1lh As Double = 0.65
+            Dim k2lh As Double = 0.9
+            Dim k3lh As Double = 0
+            n_h_l_s = k1lh * (1 - Math.Exp(-(NTUs_lat_h + k3lh) * k2lh))
+            n_h_l_e = k1lh * (1 - Math.Exp(-(NTUe_lat_h + k3lh) * k2lh))
 
 
             pivot = 3.5
-            Dim a_h As Double
-            Dim b_h As Double
-            Dim c_h As Double
+            Dim k1sh As Double
+            Dim k2sh As Double
+            Dim k3sh As Double
 
             ' Also continuous: at NTU 3.5 the branches give 0.7100 and 0.7102.
-            If ntu_as > pivot Then
+            If NTUs_sens > pivot Then
 
-                a_h = 0.742
-                b_h = 0.7
-                c_h = 1
+                k1sh = 0.742
+                k2sh = 0.7
+                k3sh = 1
 
             Else
-                a_h = 0.718
-                b_h = 1.285
-                c_h = 0
+                k1sh = 0.718
+                k2sh = 1.285
+                k3sh = 0
 
             End If
 
-            n_h_s_s = a_h * (1 - Math.Exp(-(ntu_as + c_h) * b_h))
-            If ntu_ae > pivot Then
-                a_h = 0.742
-                b_h = 0.7
-                c_h = 1
+            n_h_s_s = k1sh * (1 - Math.Exp(-(NTUs_sens + k3sh) * k2sh))
+            If NTUe_sens > pivot Then
+                k1sh = 0.742
+                k2sh = 0.7
+                k3sh = 1
             Else
-                a_h = 0.718
-                b_h = 1.285
-                c_h = 0
+                k1sh = 0.718
+                k2sh = 1.285
+                k3sh = 0
             End If
-            n_h_s_e = a_h * (1 - Math.Exp(-(ntu_ae + c_h) * b_h))
+            n_h_s_e = k1sh * (1 - Math.Exp(-(NTUe_sens + k3sh) * k2sh))
 
 
             ' P3prem is zero here, so a zero P1 makes P3 = -dps. The new dPMoy feeds hmine and
@@ -569,78 +569,78 @@ Partial Public Class ClsPlate
 
         Loop
 
-        Dim hum3 As Double
-        Dim pv3 As Double
-        Dim pv4 As Double
+        Dim Enthalpy_ref As Double
+        Dim fraction_E1 As Double
+        Dim fraction_E3 As Double
 
-        hum3 = Enthalpy(T3C, W1)
-        pv3 = (hum3 - E1) / (E3 - E1)
-        pv4 = (E3 - hum3) / (E3 - E1)
+        Enthalpy_ref = Enthalpy(T3C, W1)
+        fraction_E1 = (Enthalpy_ref - E1) / (E3 - E1)
+        fraction_E3 = (E3 - Enthalpy_ref) / (E3 - E1)
 
-        Dim n_h_l As Double
-        Dim n_h_l_e1 As Double
-        Dim n_h_s As Double
-        Dim n_h_s_e1 As Double
+        Dim n_lat_s As Double
+        Dim n_lat_e As Double
+        Dim n_sens_s As Double
+        Dim n_sens_e As Double
 
         ' Linear blend between the heating fits at 2.2 and the cooling fits at 34.4. Example: T1C
         ' = 18.3 gives x = 0.5.
         If T1C < 2.2 Then
-            n_h_l = n_h_l_s
-            n_h_l_e1 = n_h_l_e
-            n_h_s = n_h_s_s
-            n_h_s_e1 = n_h_s_e
+            n_lat_s = n_h_l_s
+            n_lat_e = n_h_l_e
+            n_sens_s = n_h_s_s
+            n_sens_e = n_h_s_e
         ElseIf T1C > 34.4 Then
-            n_h_l = n_c_l_s
-            n_h_l_e1 = n_c_l_e
-            n_h_s = n_c_s_s
-            n_h_s_e1 = n_c_s_e
+            n_lat_s = n_c_l_s
+            n_lat_e = n_c_l_e
+            n_sens_s = n_c_s_s
+            n_sens_e = n_c_s_e
         Else
             x = (T1C - 2.2) / 32.2
-            n_h_l = n_h_l_s * (1 - x) + n_c_l_s * x
-            n_h_l_e1 = n_h_l_e * (1 - x) + n_c_l_e * x
-            n_h_s = n_h_s_s * (1 - x) + n_c_s_s * x
-            n_h_s_e1 = n_h_s_e * (1 - x) + n_c_s_e * x
+            n_lat_s = n_h_l_s * (1 - x) + n_c_l_s * x
+            n_lat_e = n_h_l_e * (1 - x) + n_c_l_e * x
+            n_sens_s = n_h_s_s * (1 - x) + n_c_s_s * x
+            n_sens_e = n_h_s_e * (1 - x) + n_c_s_e * x
         End If
 
         Dim C_mini As Double = ecoulement_ms / ecoulement_me
 
-        Dim t1t As Double
-        Dim eff_as As Double
-        Dim ntu1 As Double
-        Dim tistu1 As Double
-        Dim t2t As Double
-        Dim eff_ae As Double
-        Dim ntu2 As Double
-        Dim tistu2 As Double
+        Dim NTUeq_lat_s As Double
+        Dim eff_lat_s As Double
+        Dim eff_lat_e As Double
+        Dim NTUeq_sens_s As Double
+        Dim NTUeq_lat_e As Double
+        Dim eff_sens_s As Double
+        Dim eff_sens_e As Double
+        Dim NTUeq_sens_e As Double
 
         ' Effectiveness is first converted at a capacity ratio of 1, then re-evaluated at the
         ' actual mass flow ratio. Whichever stream has the larger flow gets the smaller stream's
         ' value times C_mini.
         If C_mini <= 1 Then
-            t1t = NTU_INV(n_h_l, 1)
-            eff_as = NTU(t1t, C_mini)
-            ntu1 = eff_as * C_mini
-            tistu1 = NTU_INV(n_h_s, 1)
-            eff_ae = NTU(tistu1, C_mini)
-            ntu2 = eff_ae * C_mini
+            NTUeq_lat_s = NTU_INV(n_lat_s, 1)
+            eff_lat_s = NTU(NTUeq_lat_s, C_mini)
+            eff_lat_e = eff_lat_s * C_mini
+            NTUeq_sens_s = NTU_INV(n_sens_s, 1)
+            eff_sens_s = NTU(NTUeq_sens_s, C_mini)
+            eff_sens_e = eff_sens_s * C_mini
         Else
             C_mini = 1 / C_mini
-            t2t = NTU_INV(n_h_l_e1, 1)
-            ntu1 = NTU(t2t, C_mini)
-            eff_as = ntu1 * C_mini
-            tistu2 = NTU_INV(n_h_s_e1, 1)
-            ntu2 = NTU(tistu2, C_mini)
-            eff_ae = ntu2 * C_mini
+            NTUeq_lat_e = NTU_INV(n_lat_e, 1)
+            eff_lat_e = NTU(NTUeq_lat_e, C_mini)
+            eff_lat_s = eff_lat_e * C_mini
+            NTUeq_sens_e = NTU_INV(n_sens_e, 1)
+            eff_sens_e = NTU(NTUeq_sens_e, C_mini)
+            eff_sens_s = eff_sens_e * C_mini
         End If
 
-        ' eff_ae comes from the sensible fits and eff_as from the latent ones, so temperatures use
-        ' eff_ae and humidity ratios use eff_as. Each leaving value moves from the entering value
-        ' toward the other stream by that fraction.
-        T2C = eff_ae * T3C + (1 - eff_ae) * T1C
-        T4C = (1 - ntu2) * T3C + ntu2 * T1C
+        ' eff_sens_s comes from the sensible fits and eff_lat_s from the latent ones, so
+        ' temperatures use eff_sens_s and humidity ratios use eff_lat_s. Each leaving value moves
+        ' from the entering value toward the other stream by that fraction.
+        T2C = eff_sens_s * T3C + (1 - eff_sens_s) * T1C
+        T4C = (1 - eff_sens_e) * T3C + eff_sens_e * T1C
 
-        W2 = eff_as * W3 + (1 - eff_as) * W1
-        W4 = (1 - ntu1) * W3 + ntu1 * W1
+        W2 = eff_lat_s * W3 + (1 - eff_lat_s) * W1
+        W4 = (1 - eff_lat_e) * W3 + eff_lat_e * W1
 
         E2 = Enthalpy(T2C, W2)
         E4 = Enthalpy(T4C, W4)
@@ -710,11 +710,11 @@ Partial Public Class ClsPlate
         debit_raccord_e_2 = debit_raccord_e_2_avant * modulaire / 4
 
         ' Evaluates to about 1.7007E-7.
-        Dim velocity As Double = 15 / 0.001 / 1470 / 60 * 0.000001
-        Dim pertelong_face1_s_1 = velocity * (A / 4) * -dP1
-        Dim pertelong_face1_s_2 = velocity * (A / 4) * -dP2
-        Dim pertelong_face3_s_1 = velocity * (A / 4) * -dP3
-        Dim pertelong_face3_s_2 = velocity * (A / 4) * -dP4
+        Dim perm_coef As Double = 15 / 0.001 / 1470 / 60 * 0.000001
+        Dim pertelong_face1_s_1 = perm_coef * (A / 4) * -dP1
+        Dim pertelong_face1_s_2 = perm_coef * (A / 4) * -dP2
+        Dim pertelong_face3_s_1 = perm_coef * (A / 4) * -dP3
+        Dim pertelong_face3_s_2 = perm_coef * (A / 4) * -dP4
 
         Dim qm_total As Double = debit_raccord_s_1 + pertelong_face1_s_1 + debit_raccord_s_2 + pertelong_face1_s_2 + debit_raccord_e_1 + pertelong_face3_s_1 + debit_raccord_e_2 + pertelong_face3_s_2
 
@@ -730,24 +730,24 @@ Partial Public Class ClsPlate
         Dim kgeneric As Double = 0.000195 - 0.0000000833 * dPMoy
         ' kgeneric, set just above, falls linearly with dPMoy from 0.000195 at zero and reaches
         ' zero near 2341.
-        Dim RHS As Double = kgeneric * A * rho1 / ecoulement_ms
-        Dim RHE As Double = kgeneric * A * rho3 / ecoulement_me
+        Dim NTU_eatr_s As Double = kgeneric * A * rho1 / ecoulement_ms
+        Dim NTU_eatr_e As Double = kgeneric * A * rho3 / ecoulement_me
         Dim C_min As Double = ecoulement_ms / ecoulement_me
-        Dim ntuweff As Double
-        Dim ntueff As Double
+        Dim eff_eatr_s As Double
+        Dim eff_eatr_e As Double
 
         If C_min <= 1 Then
-            ntuweff = NTU(RHS, C_min)
-            ntueff = ntuweff * C_min
+            eff_eatr_s = NTU(NTU_eatr_s, C_min)
+            eff_eatr_e = eff_eatr_s * C_min
 
         Else
             C_min = 1 / C_min
-            ntueff = NTU(RHE, C_min)
-            ntuweff = ntueff * C_min
+            eff_eatr_e = NTU(NTU_eatr_e, C_min)
+            eff_eatr_s = eff_eatr_e * C_min
         End If
 
 #Region " EATR "
-        EATR = eatr0(ntuweff, ntueff, debit_raccord_s_1, debit_raccord_s_2, debit_raccord_e_1, debit_raccord_e_2, IIf(modulaire = 4, DebitMoys * 2, DebitMoys), IIf(modulaire = 4, DebitMoye * 2, DebitMoye)) * 100
+        EATR = eatr0(eff_eatr_s, eff_eatr_e, debit_raccord_s_1, debit_raccord_s_2, debit_raccord_e_1, debit_raccord_e_2, IIf(modulaire = 4, DebitMoys * 2, DebitMoys), IIf(modulaire = 4, DebitMoye * 2, DebitMoye)) * 100
 #End Region
 
         'Fin
