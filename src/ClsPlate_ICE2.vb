@@ -109,7 +109,7 @@ Partial Public Class ClsPlate
 
             ' The sign of dPMoy decides which side gets which curve. For example, dPMoy = -249.09
             ' gives |dPMoy/249.09| = 1, so As2 = 0.5*(1-e^-1.3)/1000 = 0.000364 m and Ae =
-            ' -0.05*(1-e^-1)/1000 = -0.0000316 m. A negative value makes the flute taller at 402.
+            ' -0.05*(1-e^-1)/1000 = -0.0000316 m. A negative value makes the flute taller below.
             If dPMoy > 0 Then
                 Ae = A_att_eco * (1 - Math.Exp(-B_att_eco * dPMoy / 249.088908333)) / 1000
                 As2 = A_ref * (1 - Math.Exp(-B_ref * dPMoy / 249.088908333)) / 1000
@@ -454,7 +454,7 @@ Partial Public Class ClsPlate
             Dim cp As Double = 1004
 
             ' A is the smaller of the two exchange areas. It is used by the NTUs and by
-            ' sound_ducteds*_mod. It is overwritten with 3.64 before the wall terms at 1044.
+            ' sound_ducteds*_mod. It is overwritten with 3.64 before the wall terms further down.
             A = System.Math.Min(media_A_echanges, media_A_echangee)
             ' NTU = h*A/(m*cp), with cp = 1004 in J/(kg K).
             Dim NUTs = heglobal * A / ecoulement_ms / cp
