@@ -573,7 +573,7 @@ Partial Public Class ClsPlate
         End If
 
         'Hump per module
-        Dim vbNbrHump As New Double, VbCutheight5 As Double
+        Dim vbNbrHump As Double, VbCutheight5 As Double
         If sides >= 1200 Then
             vbNbrHump = 34.8
             VbCutheight5 = 26.4
