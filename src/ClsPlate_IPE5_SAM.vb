@@ -4,8 +4,7 @@ Imports System.Math
 
 Partial Public Class ClsPlate
     ''' <summary>
-    ''' These fields keep their values between calls. The method reassigns each one it reads, except
-    ''' the inputs listed on IPE5_core_forSAM.
+    ''' Barometric pressure in Pa, which Calculs sets from FlagStd or Elevation.
     ''' </summary>
     Private P As Double
 
