@@ -448,8 +448,8 @@ Partial Public Class ClsPlate
                     phi_lim = phi_max
             End Select
 
-            ' Below limite1 the value is kept as is. Above limite2 it is clamped only when T1C >
-            ' 20; otherwise the cap is limite3. Example: 0.7 becomes 0.4914 at T1C 25, and 0.6517
+            ' Below phi_min the value is kept as is. Above phi_lim it is clamped only when T1C >
+            ' 20; otherwise the cap is phi_max. Example: 0.7 becomes 0.4914 at T1C 25, and 0.6517
             ' at T1C 15.
             If phi < phi_min Then
 
